@@ -42,7 +42,7 @@ Friend Class frmFixFilePaths
         txtReplace.Text = replace
     End Sub
 
-    Private Sub frmFixFilePaths_Closing(sender As Object, e As ComponentModel.CancelEventArgs) Handles Me.Closing
+    Private Sub frmFixFilePaths_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         find = txtFind.Text
         replace = txtReplace.Text
     End Sub
