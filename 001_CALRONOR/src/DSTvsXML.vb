@@ -195,7 +195,7 @@ Public Module DSTvsXML
 
 		Dim fs As New System.IO.FileStream(dblPath, IO.FileMode.CreateNew, IO.FileAccess.Write, IO.FileShare.None)
 		Dim ws As IO.StreamWriter = New IO.StreamWriter(fs)
-		ws.Write("[UserInfo]" & vbCr & vbCrLf & "UserName=" & WindowsIdentity.GetCurrent().Name.ToString().Split("\"c)(1) & vbCr & vbCrLf & "Machine=" & WindowsIdentity.GetCurrent().Name.ToString().Split("\"c)(0) & vbCr & vbCrLf & vbCrLf)
+		ws.Write("[UserInfo]" & vbCr & vbCrLf & "UserName=" & Environment.UserName & vbCr & vbCrLf & "Machine=" & Environment.MachineName & vbCr & vbCrLf & vbCrLf)
 		ws.Flush()
 		ws.Close()
 		System.IO.File.SetAttributes(dblPath, IO.File.GetAttributes(dblPath) Or IO.FileAttributes.Hidden)
@@ -218,6 +218,7 @@ Public Module DSTvsXML
 			Return False
 		End If
 
+		If checkdup Then md_Main.CheckXML_for_Duplication(sXML)
 		Return True
 
 	End Function
