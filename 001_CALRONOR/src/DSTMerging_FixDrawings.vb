@@ -120,16 +120,17 @@ Public Class DSTMerging_FixDrawings
 					Toolbox.MessageBoxX.mProgBar.ProgressDescription = drawpath
 					Application.DoEvents()
 
-					' Upper-casing makes the duplicate check and the folder test case-insensitive.
-					' A drawing shared by several sheets is processed only for the first of them.
-					drawpath = drawpath.ToUpper
-					If Not alreadyDone.Contains(drawpath) Then
-						alreadyDone.Add(drawpath)
+					' The upper-cased path makes the duplicate check and the folder test case-insensitive;
+					' the console gets the path as it is. A drawing shared by several sheets is
+					' processed only for the first of them.
+					Dim drawkey As String = drawpath.ToUpper
+					If Not alreadyDone.Contains(drawkey) Then
+						alreadyDone.Add(drawkey)
 
 						Dim bOk As Boolean = False
 						If accept_drawing_outofdstfolder = True Then
 							bOk = True
-						ElseIf drawpath.Contains(dstFolder.ToUpper()) Then
+						ElseIf drawkey.Contains(dstFolder.ToUpper()) Then
 							bOk = True
 						ElseIf accept_drawing_outofdstfolder Is Nothing Then
 							If MessageBox.Show("Drawing file is not locate inside the dst folder:" & vbNewLine & "Dwg: " & drawpath & vbNewLine & "Dst folder: " & dstFolder & vbNewLine & "--------------------" & vbNewLine & "Do you want to change the drawing anyway", My.Application.Info.ProductName, MessageBoxButtons.YesNo) = DialogResult.Yes Then
@@ -200,7 +201,7 @@ Public Class DSTMerging_FixDrawings
 
 		Dim script As String
 		script = "secureload 0" & vbNewLine
-		script = "logfileon" & vbNewLine
+		script &= "logfileon" & vbNewLine
 		script &= String.Format("(command ""._netload"" ""{0}"")", fpath) & vbNewLine
 		script &= String.Format("(l+findandreplaceFields ""{0}"")", inputjson) & vbNewLine
 		' Saves the drawing in place.
