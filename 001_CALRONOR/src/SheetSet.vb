@@ -172,7 +172,7 @@ Namespace Global.AutoCAD_SheetSet
     ''' <summary>A sheet (AcSmSheet) of a SheetSet.</summary>
     Public Class Sheet
         Private ReadOnly mSet As SheetSet
-        Public ReadOnly Property Node As XmlNode
+        Friend ReadOnly Property Node As XmlNode
 
         Friend Sub New(ss As SheetSet, sheetNode As XmlNode)
             mSet = ss
