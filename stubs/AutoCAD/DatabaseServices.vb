@@ -207,7 +207,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
     End Class
 
-    Public Class BlockTable
+    ''' <summary>A database object that holds the ObjectIds of others and enumerates them.</summary>
+    Public MustInherit Class IdContainer
         Inherits DBObject
         Implements IEnumerable
         Friend ReadOnly Ids As New List(Of ObjectId)
@@ -217,14 +218,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
     End Class
 
-    Public Class BlockTableRecord
-        Inherits DBObject
-        Implements IEnumerable
-        Friend ReadOnly Ids As New List(Of ObjectId)
+    Public Class BlockTable
+        Inherits IdContainer
+    End Class
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Ids.GetEnumerator()
-        End Function
+    Public Class BlockTableRecord
+        Inherits IdContainer
         Friend Name As String
         Friend Layout As Boolean
 
