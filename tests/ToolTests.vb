@@ -102,6 +102,17 @@ Public Class ToolTests
         Dim folder As String = Nothing
         OpenWindow(folder).Dispose()
         Dim dest As String = Path.Combine(folder, Civil)
+        Assert.StartsWith("Error: The following file doesn't exist: ", Run({"/m", Path.Combine(folder, "Missing.dst"), Path.Combine(folder, Ird)}))
+        ' Both sets list the same details drawing, the destination's with one more property, and
+        ' each irrigation sheet of the addition refers to IR-101, whose ID is C-201's too.
+        Edit(dest, Sub(doc) doc.SelectSingleNode("//AcSmResources/AcSmFileReference").InnerXml &= "<AcSmProp propname=""Relative"">1</AcSmProp>")
+        Edit(Path.Combine(folder, Ird),
+            Sub(doc)
+                doc.SelectSingleNode("//AcSmResources/AcSmFileReference/AcSmProp").InnerText = ".\Resources\Civil Details.dwg"
+                For Each sheet As Xml.XmlNode In doc.SelectNodes("//AcSmSubset[AcSmProp='Irrigation']/AcSmSheet")
+                    sheet.InnerXml &= "<AcSmObjectReference ID=""g" & Guid.NewGuid.ToString & """><AcSmProp propname=""ReferencedObject"">" & Clash & "</AcSmProp></AcSmObjectReference>"
+                Next
+            End Sub)
         Assert.Equal("", Run({"/m", dest, Path.Combine(folder, Ird)}))
 
         Dim items As Dictionary(Of String, Object) = New SheetSet(dest).AllItems
@@ -111,10 +122,22 @@ Public Class ToolTests
         Assert.Matches("^g[0-9a-f-]{36}$", sheets("IR-101"))
         Assert.NotEqual(Clash, sheets("IR-101"))
         Assert.Equal(4, items.Values.OfType(Of Xml.XmlNode).Count(Function(n) n.Name = "AcSmSubset"))
+        Assert.Equal({sheets("IR-101"), sheets("IR-101")}, items.Values.OfType(Of Xml.XmlNode).Where(Function(n) n.Name = "AcSmObjectReference").Select(Function(n) n.InnerText))
         Assert.True(File.Exists(dest & ".bak"))
 
         Assert.StartsWith("Error: ", Run({"/m", dest}))
         Assert.Equal("Unknown command", Run({"/x"}).Trim())
+    End Sub
+
+    ''' <summary>Changes the sheet set of a dst file through its xml.</summary>
+    Private Shared Sub Edit(dst As String, change As Action(Of Xml.XmlDocument))
+        Dim xml As String = Path.GetTempFileName(), doc As New Xml.XmlDocument
+        DSTvsXML.DSTtoXML(dst, xml)
+        doc.Load(xml)
+        change(doc)
+        doc.Save(xml)
+        DSTvsXML.XMLtoDST(xml, dst)
+        File.Delete(xml)
     End Sub
 
     Private Shared Function Run(args As String()) As String

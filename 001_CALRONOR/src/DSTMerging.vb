@@ -165,7 +165,7 @@ Public Class DSTMerging
         For Each pnode In parentlist
             i += 1
             mnode = mylist(i)
-            If pnode.InnerText <> mnode.InnerText Then Return False
+            If mnode Is Nothing OrElse pnode.InnerText <> mnode.InnerText Then Return False
         Next
         Return True
     End Function
@@ -207,7 +207,7 @@ Public Class DSTMerging
     Public Shared Sub getAllObjectReferencesOfMergeNode(ByVal mergenode As XmlNode)
         Try
             For Each node As XmlNode In mergenode.ChildNodes
-                If node.Name = "AcDbObjectReference" Then
+                If node.Name = "AcSmObjectReference" Then
                     all_objectreferences.Add(node)
                 Else
                     getAllObjectReferencesOfMergeNode(node)
@@ -230,7 +230,6 @@ Public Class DSTMerging
                         Exit For
                     End If
                 Next
-                Exit For
             Next
         Catch ex As Exception
             Throw ex
@@ -403,7 +402,7 @@ Public Class DSTMerging
                 For Each pnodeproperty As XmlNode In parentproperties
                     i += 1
                     Dim mergenodeproperty As XmlNode = myproperties(i)
-                    If pnodeproperty.InnerText <> mergenodeproperty.InnerText Then
+                    If mergenodeproperty Is Nothing OrElse pnodeproperty.InnerText <> mergenodeproperty.InnerText Then
                         Return False
                     End If
                 Next

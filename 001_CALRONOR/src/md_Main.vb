@@ -22,7 +22,7 @@ Module md_Main
                     Dim dst As String = arg(2)
                     Dim selSources() As String = {dst}
                     Dim msg As String = ""
-                    DSTMerging.MergeDST(dest, selSources, Nothing, msg)
+                    If Not DSTMerging.MergeDST(dest, selSources, Nothing, msg) Then Console.WriteLine("Error: " & msg)
                 Catch ex As Exception
                     Console.WriteLine("Error: " & ex.Message)
                 End Try
@@ -48,7 +48,9 @@ Module md_Main
             If msg1 = "" Then
                 Return True
             End If
+            msg = msg1
         Catch ex As Exception
+            msg = ex.Message
         End Try
         Return False
     End Function
@@ -111,8 +113,7 @@ Module md_Main
 
 
         Dim exError As Boolean = False
-        ' True is returned both when nothing needed purging and when the xml could not be written.
-        ' Only msg tells the two cases apart.
+        ' True is returned when nothing needed purging, False when the xml could not be written.
         If Not PurgeDSTxml(xmlpath, exError) Then
             If exError Then
                 msg = "DST Tool - Purger failed: run time error occurs when modify xml file."
@@ -126,7 +127,7 @@ Module md_Main
             Catch ex As Exception
             End Try
 
-            Return True
+            Return Not exError
         End If
 
         ' An existing "a.dst.bak" is replaced. A failed backup does not stop the purge; only msg
