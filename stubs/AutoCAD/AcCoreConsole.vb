@@ -1,6 +1,7 @@
 ' Stand-in for AutoCAD's console, accoreconsole.exe: `accoreconsole.exe /i "<drawing>" /s "<script>"`
 ' opens the drawing as the active document and runs the script's lines in order (secureload,
-' logfileon, (command "._netload" "<dll>"), (<lisp function> "<arg>" ...), _qsave).
+' logfileon, (command "._netload" "<dll>"), (<lisp function> "<arg>" ...), _qsave). It trusts no
+' folder: NETLOAD loads a dll only after "secureload 0".
 Imports System.Reflection
 Imports System.Text.RegularExpressions
 Imports Autodesk.AutoCAD.ApplicationServices
@@ -46,7 +47,12 @@ Module AcCoreConsole
         Dim args() As String = (From m As Match In Regex.Matches(line, """([^""]*)""") Select m.Groups(1).Value).ToArray()
         If name.Equals("command", StringComparison.OrdinalIgnoreCase) Then
             If args.Length = 2 AndAlso args(0).TrimStart("_"c, "."c).ToUpper() = "NETLOAD" Then
-                Loaded.Add(Assembly.LoadFrom(args(1)))
+                ' No folder is a trusted location here, so a dll is loaded only with SECURELOAD 0.
+                If CShort(Application.GetSystemVariable("SECURELOAD")) = 0 Then
+                    Loaded.Add(Assembly.LoadFrom(args(1)))
+                Else
+                    Doc.Editor.WriteMessage(vbLf & "; error: " & args(1) & " is not in a trusted location (SECURELOAD).")
+                End If
             Else
                 Doc.Editor.WriteMessage(vbLf & "Unknown command """ & String.Join(" ", args).ToUpper() & """.")
             End If
