@@ -18,16 +18,7 @@ Public Class MergeDrawingsTests
         Using frm = OpenWindow(folder)
             Dim site As String = Drawing(folder, "Drawings/Site/C-101 Site Plan.dwg", IrdC101)
             Dim irrigation As String = Drawing(folder, "Drawings/Irrigation/IR-101 Mainline.dwg", Clash)
-            SelectOnly(frm, "Civil Sample Sheet Set.dst", "IRD Addition.dst")
-            Dim read As String = Answer(Sub() frm.cmdMerge.PerformClick(),
-                Sub(f)
-                    If TypeOf f Is Toolbox.SelectObjectsDialog Then
-                        f.Controls.OfType(Of ListView).Single().Items.Cast(Of ListViewItem).Single(Function(i) i.Text = "Civil Sample Sheet Set.dst").Selected = True
-                        Click(f, "OK")
-                    ElseIf Not TypeOf f Is Toolbox.ProgressBarX Then
-                        f.Close()
-                    End If
-                End Sub)
+            Dim read As String = Merge(frm)
 
             Dim dest As String = Path.Combine(folder, "Civil Sample Sheet Set.dst")
             Dim renewed As String = New SheetSet(dest).AllItems.Single(Function(kv) TypeOf kv.Value Is Sheet AndAlso DirectCast(kv.Value, Sheet).Number = "IR-101").Key
@@ -41,6 +32,42 @@ Public Class MergeDrawingsTests
             Assert.False(File.Exists(Path.Combine(folder, "script.scr")))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub Merge_LogsAConsoleThatFailsToStart()
+        Dim folder As String = Nothing
+        Using frm = OpenWindow(folder)
+            Drawing(folder, "Drawings/Site/C-101 Site Plan.dwg", IrdC101)
+            Dim consoleFolder As String = Path.Combine(folder, "console")
+            Directory.CreateDirectory(consoleFolder)
+            File.WriteAllText(Path.Combine(consoleFolder, "accoreconsole.exe"), "")
+            Dim read As String
+            Using key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Autodesk\AutoCAD\R24.0\ACAD-4101:409", True)
+                Dim location As Object = key.GetValue("AcadLocation")
+                key.SetValue("AcadLocation", consoleFolder)
+                Try
+                    read = Merge(frm)
+                Finally
+                    key.SetValue("AcadLocation", location)
+                End Try
+            End Using
+            Assert.Matches("C-101-Overall Site Plan \| \s+Drawing Path = .*\s+Run Find And Replace .*\n-+\nError: ", read)
+        End Using
+    End Sub
+
+    ''' <summary>Merges IRD Addition into the Civil set from the window, and returns all that its windows showed.</summary>
+    Private Shared Function Merge(frm As CALRONOR.frmDST_Merger) As String
+        SelectOnly(frm, "Civil Sample Sheet Set.dst", "IRD Addition.dst")
+        Return Answer(Sub() frm.cmdMerge.PerformClick(),
+            Sub(f)
+                If TypeOf f Is Toolbox.SelectObjectsDialog Then
+                    f.Controls.OfType(Of ListView).Single().Items.Cast(Of ListViewItem).Single(Function(i) i.Text = "Civil Sample Sheet Set.dst").Selected = True
+                    Click(f, "OK")
+                ElseIf Not TypeOf f Is Toolbox.ProgressBarX Then
+                    f.Close()
+                End If
+            End Sub)
+    End Function
 
     ''' <summary>A drawing in the stand-in's format whose title block field names a sheet of IRD Addition.</summary>
     Private Shared Function Drawing(folder As String, name As String, sheetID As String) As String

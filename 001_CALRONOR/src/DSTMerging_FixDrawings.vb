@@ -24,16 +24,21 @@ Public Class DSTMerging_FixDrawings
 						ver = verKey.OpenSubKey(subkeyString)
 						Dim s1 As String
 						s1 = CStr(ver.GetValue("AcadLocation"))
+						ver.Close()
 						' A missing value gives "" through CStr, so the loop moves on to the next
 						' product key.
 						If s1 <> "" Then
 							s1 = IO.Path.Combine(s1, "accoreconsole.exe")
+							verKey.Close()
+							rKey.Close()
 							Return s1
 						End If
 					End If
 				Next
+				verKey.Close()
 			End If
 		Next
+		rKey.Close()
 
 		Return Nothing
 	End Function
@@ -130,7 +135,7 @@ Public Class DSTMerging_FixDrawings
 						Dim bOk As Boolean = False
 						If accept_drawing_outofdstfolder = True Then
 							bOk = True
-						ElseIf drawkey.Contains(dstFolder.ToUpper()) Then
+						ElseIf drawkey.StartsWith(dstFolder.ToUpper() & IO.Path.DirectorySeparatorChar) Then
 							bOk = True
 						ElseIf accept_drawing_outofdstfolder Is Nothing Then
 							If MessageBox.Show("Drawing file is not locate inside the dst folder:" & vbNewLine & "Dwg: " & drawpath & vbNewLine & "Dst folder: " & dstFolder & vbNewLine & "--------------------" & vbNewLine & "Do you want to change the drawing anyway", My.Application.Info.ProductName, MessageBoxButtons.YesNo) = DialogResult.Yes Then
@@ -218,6 +223,7 @@ Public Class DSTMerging_FixDrawings
 			Dim accoreConsoleProcess As Process = Process.Start(startInfo)
 			' Blocks the UI thread with no timeout until the console exits.
 			accoreConsoleProcess.WaitForExit()
+			accoreConsoleProcess.Dispose()
 			Dim mInputJson As ValvaTix.inputjson
 			' The log file name is read from the JSON as it stands after the console has exited.
 			mInputJson = ValvaTix.inputjson.OpenFromFile(inputjson)
@@ -231,7 +237,7 @@ Public Class DSTMerging_FixDrawings
 				commandprompttext = "Error: AutoCAD accoreconsole logfilename not found"
 			End If
 		Catch e As Exception
-
+			commandprompttext = "Error: " & e.Message
 		End Try
 
 	End Sub
