@@ -52,9 +52,11 @@ Public Module DSTvsXML
 			dblPath = UnlockDstFile(sDST)
 
 			If sDST = sXML Then
+				IO.File.Delete(dblPath)
 				Return "2 file paths must be different"
 			End If
 			If Not IO.File.Exists(sXML) Then
+				IO.File.Delete(dblPath)
 				Return sXML & " does not exist"
 			End If
 
@@ -62,6 +64,7 @@ Public Module DSTvsXML
 				IO.File.Delete(sDST)
 				' A dst that survives deletion is left untouched, and nothing is written.
 				If IO.File.Exists(sDST) Then
+					IO.File.Delete(dblPath)
 					Return "The Sheet Set file is locked. No changes where saved."
 				End If
 			End If
@@ -84,8 +87,8 @@ Public Module DSTvsXML
 			Next
 			IO.File.WriteAllBytes(sDST, fs)
 
-			' The lock file is removed only after the dst has been written. An exception leaves it
-			' in place.
+			' The lock file is removed after the dst has been written, or before an early return
+			' above. An exception leaves it in place.
 			IO.File.Delete(dblPath)
 
 		Catch e As Exception
@@ -120,7 +123,7 @@ Public Module DSTvsXML
 				Using fs
 					Using sr
 						Dim sLine As String = sr.ReadLine
-						While Not sr.EndOfStream
+						While sLine IsNot Nothing
 							If sLine <> "" Then
 								' Blank lines are dropped.
 								sDblUsing &= sLine & vbNewLine

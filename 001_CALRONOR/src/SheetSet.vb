@@ -91,7 +91,7 @@ Namespace Global.AutoCAD_SheetSet
             Dim old As String() = Parts(path).Reverse.ToArray
             If old.Length = 0 Then Return ""
             If mFiles Is Nothing Then
-                mFiles = IO.Directory.GetFiles(Folder, "*", IO.SearchOption.AllDirectories)
+                mFiles = md_Misc.GetFilesOfReadableFolders(Folder, "*").ToArray
                 Array.Sort(mFiles)
             End If
             Dim best As String = ""

@@ -410,9 +410,9 @@ Public Class frmDST_Merger
 		End If
 
 		foldername = dg.SelectedPath
-		' The search recurses into all subfolders, unlike the trial sample load, which reads only
-		' the top level.
-		filenames = System.IO.Directory.GetFiles(foldername, "*.dst", SearchOption.AllDirectories)
+		' The search recurses into all subfolders that may be read, unlike the trial sample load,
+		' which reads only the top level.
+		filenames = md_Misc.GetFilesOfReadableFolders(foldername, "*.dst").ToArray
 		My.Settings.PreviousFolder = foldername
 		lvFiles.SelectedItems.Clear()
 
@@ -432,6 +432,7 @@ Public Class frmDST_Merger
 	End Sub
 
 	Private Sub lvFiles_DragEnter(sender As Object, e As System.Windows.Forms.DragEventArgs) Handles lvFiles.DragEnter, Me.DragEnter
+		dropped.Clear()
 		If e.Data.GetDataPresent(DataFormats.FileDrop) Then
 			e.Effect = DragDropEffects.Copy
 			Dim filenames() As String = e.Data.GetData(DataFormats.FileDrop)

@@ -10,7 +10,10 @@ Module md_FixPaths
         Dim form As New frmFixFilePaths
 
         Dim result As DialogResult = form.ShowDialog()
-        If result = DialogResult.Cancel Then Exit Sub
+        If result = DialogResult.Cancel Then
+            form.Dispose()
+            Exit Sub
+        End If
         Dim find As String
         Dim replace As String
         If form.DialogResult = DialogResult.Yes Then
@@ -23,6 +26,7 @@ Module md_FixPaths
         ' Close runs only after the text boxes have been read. It also fires Closing, which saves
         ' the texts for the next dialog.
         form.Close()
+        form.Dispose()
 
 
         Dim counter As Integer = 0

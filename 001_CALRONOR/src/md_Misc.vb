@@ -19,4 +19,19 @@ Module md_Misc
     End Function
 #End Region
 
+    ''' <summary>
+    ''' The files matching pattern in folder and in its subfolders, at any depth. A subfolder that
+    ''' refuses access is skipped with its own subfolders.
+    ''' </summary>
+    Public Function GetFilesOfReadableFolders(folder As String, pattern As String) As List(Of String)
+        Dim files As New List(Of String)(IO.Directory.GetFiles(folder, pattern))
+        For Each subfolder As String In IO.Directory.GetDirectories(folder)
+            Try
+                files.AddRange(GetFilesOfReadableFolders(subfolder, pattern))
+            Catch ex As UnauthorizedAccessException
+            End Try
+        Next
+        Return files
+    End Function
+
 End Module
