@@ -91,7 +91,7 @@ Namespace Global.AutoCAD_SheetSet
             Dim old As String() = Parts(path).Reverse.ToArray
             If old.Length = 0 Then Return ""
             If mFiles Is Nothing Then
-                mFiles = md_Misc.GetFilesOfReadableFolders(Folder, "*").ToArray
+                mFiles = md_Misc.GetFilesOfReadableFolders(Folder, "*")
                 Array.Sort(mFiles)
             End If
             Dim best As String = ""

@@ -412,7 +412,7 @@ Public Class frmDST_Merger
 		foldername = dg.SelectedPath
 		' The search recurses into all subfolders that may be read, unlike the trial sample load,
 		' which reads only the top level.
-		filenames = md_Misc.GetFilesOfReadableFolders(foldername, "*.dst").ToArray
+		filenames = md_Misc.GetFilesOfReadableFolders(foldername, "*.dst")
 		My.Settings.PreviousFolder = foldername
 		lvFiles.SelectedItems.Clear()
 

@@ -23,7 +23,7 @@ Module md_Misc
     ''' The files matching pattern in folder and in its subfolders, at any depth. A subfolder that
     ''' refuses access is skipped with its own subfolders.
     ''' </summary>
-    Public Function GetFilesOfReadableFolders(folder As String, pattern As String) As List(Of String)
+    Public Function GetFilesOfReadableFolders(folder As String, pattern As String) As String()
         Dim files As New List(Of String)(IO.Directory.GetFiles(folder, pattern))
         For Each subfolder As String In IO.Directory.GetDirectories(folder)
             Try
@@ -31,7 +31,7 @@ Module md_Misc
             Catch ex As UnauthorizedAccessException
             End Try
         Next
-        Return files
+        Return files.ToArray
     End Function
 
 End Module
