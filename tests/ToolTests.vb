@@ -131,13 +131,9 @@ Public Class ToolTests
 
     ''' <summary>Changes the sheet set of a dst file through its xml.</summary>
     Private Shared Sub Edit(dst As String, change As Action(Of Xml.XmlDocument))
-        Dim xml As String = Path.GetTempFileName(), doc As New Xml.XmlDocument
-        DSTvsXML.DSTtoXML(dst, xml)
-        doc.Load(xml)
-        change(doc)
-        doc.Save(xml)
-        DSTvsXML.XMLtoDST(xml, dst)
-        File.Delete(xml)
+        Dim ss As New SheetSet(dst)
+        change(ss.AllItems.Values.OfType(Of Xml.XmlNode).First.OwnerDocument)
+        ss.Save(False, Nothing)
     End Sub
 
     Private Shared Function Run(args As String()) As String
