@@ -47,7 +47,7 @@ Public Class Commands
             ' are ignored, and a missing one throws and is caught below.
             Dim inputjsonfilepath As String = CType(args2(0), TypedValue).Value.ToString
 
-            Call Commands1.Run(inputjsonfilepath)
+            Call FindAndReplaceFields.Run(inputjsonfilepath)
         Catch ex As System.Exception
             ed.WriteMessage("Error ocurs: " & ex.Message)
             Return

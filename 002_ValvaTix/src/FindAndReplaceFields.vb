@@ -9,7 +9,7 @@ Imports Autodesk.AutoCAD.Runtime
 Imports JTBW_AutoCAD
 Imports Newtonsoft.Json
 
-Friend Class Commands1
+Friend Class FindAndReplaceFields
     Friend Shared Sub Run(ByVal inputjsonfilepath As String)
         Commons1.Activate("2411@ExampleUser")
         Commons2.Activate("2411@ExampleUser")
@@ -89,8 +89,8 @@ Friend Class Commands1
         ' The text must contain "%<" and later ">%", as in "%<\AcSm ...>%". Attributes without a
         ' field code are left alone.
         If textwithfieldcodes Like "*%<*>%*" Then
-            If Commands1.ReplaceFields(textwithfieldcodes, input) Then
-                Commands1.SetTextForAttribute(attref, textwithfieldcodes, tran)
+            If FindAndReplaceFields.ReplaceFields(textwithfieldcodes, input) Then
+                FindAndReplaceFields.SetTextForAttribute(attref, textwithfieldcodes, tran)
             End If
 
         End If
