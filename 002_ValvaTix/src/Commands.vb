@@ -42,10 +42,9 @@ Public Class Commands
         LoadSharedAssemblies.LoadSharedDlls.Patch(AppDomain.CurrentDomain, Reflection.Assembly.GetExecutingAssembly())
         Dim ed As Editor = Application.DocumentManager.MdiActiveDocument.Editor
         Try
-            Dim args2() As TypedValue = args.AsArray
             ' Only the first LISP argument is read, as the instruction file path. Extra arguments
             ' are ignored, and a missing one throws and is caught below.
-            Dim inputjsonfilepath As String = CType(args2(0), TypedValue).Value.ToString
+            Dim inputjsonfilepath As String = args.AsArray(0).Value.ToString
 
             Call FindAndReplaceFields.Run(inputjsonfilepath)
         Catch ex As System.Exception

@@ -84,7 +84,7 @@ Friend Class FindAndReplaceFields
         If attref.IsMTextAttribute Then
             textwithfieldcodes = attref.MTextAttribute.getMTextWithFieldCodes()
         Else 'dbtext
-            textwithfieldcodes = CType(attref, DBText).getTextWithFieldCodes()
+            textwithfieldcodes = attref.getTextWithFieldCodes()
         End If
         ' The text must contain "%<" and later ">%", as in "%<\AcSm ...>%". Attributes without a
         ' field code are left alone.
@@ -142,14 +142,14 @@ Friend Class FindAndReplaceFields
             Dim fldDef As Field = New Field(textcode)
             fldDef.Evaluate()
             If fldDef.EvaluationStatus.Status = FieldEvaluationStatus.Success Then
-                CType(newattref, DBObject).SetField(fldDef)
+                newattref.SetField(fldDef)
                 ' Only an attribute already in the database can take a new field object through
                 ' the transaction.
-                If CType(newattref, DBObject).ObjectId <> ObjectId.Null Then
+                If newattref.ObjectId <> ObjectId.Null Then
                     tran.AddNewlyCreatedDBObject(fldDef, True)
                 End If
                 If newattref.IsMTextAttribute Then
-                    CType(newattref.MTextAttribute, DBObject).SetField(fldDef)
+                    newattref.MTextAttribute.SetField(fldDef)
                 End If
             Else
                 newattref.TextString = textcode
