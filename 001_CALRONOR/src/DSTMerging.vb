@@ -4,7 +4,7 @@ Public Class DSTMerging
     ''' <summary>
     ''' Shared state is reset per call and per file, so only one merge may run at a time.
     ''' </summary>
-    Private Shared mM As ValvaTix.inputjson
+    Private Shared mInput As ValvaTix.inputjson
     Private Shared all_parentIDs As List(Of String)
     Private Shared nodeAsItemToImport, nodeAsCollectionToMerge, nodeNormalItems As List(Of String)
     Private Shared nodehasfieldref As List(Of String)
@@ -12,10 +12,10 @@ Public Class DSTMerging
     Private Shared all_objectreferences As List(Of XmlNode)
 
     Public Shared Function MergeDST(ByVal destdstPath As String, ByVal dstPaths As String(), Optional ByVal parentForm As Form = Nothing, Optional ByRef msgs As String = "") As Boolean
-        mM = New ValvaTix.inputjson
-        mM.newsheetsetpath = destdstPath
-        mM.mSheetSetIDs = New List(Of String)
-        mM.mComponentIDs = New List(Of KeyValuePair(Of String, String))
+        mInput = New ValvaTix.inputjson
+        mInput.newsheetsetpath = destdstPath
+        mInput.mSheetSetIDs = New List(Of String)
+        mInput.mComponentIDs = New List(Of KeyValuePair(Of String, String))
         Dim dstpath As String = ""
         Dim mergemsg As String = ""
         Dim xmlPath, backPath, xmlPath2 As String
@@ -91,12 +91,12 @@ Public Class DSTMerging
         If parentForm IsNot Nothing Then
             ' At most the destination's own ID and no component remaps means the drawings only
             ' need to be switched to the new sheet set.
-            If mM.mSheetSetIDs.Count <= 1 AndAlso mM.mComponentIDs.Count <= 0 Then
+            If mInput.mSheetSetIDs.Count <= 1 AndAlso mInput.mComponentIDs.Count <= 0 Then
                 msgs = msgs & vbCrLf & "No different Sheet Set ID field codes detected by the app. Batch change drawings only for switching the associate Sheet Set."
             End If
             Dim dwgFix As New DSTMerging_FixDrawings
-            If mM.mComponentIDs.Count > 0 OrElse mM.mSheetSetIDs.Count > 0 Then
-                dwgFix.BatchRun(destdoc, destdstPath, mM, parentForm, msgs)
+            If mInput.mComponentIDs.Count > 0 OrElse mInput.mSheetSetIDs.Count > 0 Then
+                dwgFix.BatchRun(destdoc, destdstPath, mInput, parentForm, msgs)
             Else
                 Toolbox.MessageBoxX.Title = My.Application.Info.ProductName
                 Toolbox.MessageBoxX.Show(msgs, False, False, False)
@@ -104,7 +104,7 @@ Public Class DSTMerging
             ' After the drawing run the messages are already shown, so the caller gets an empty
             ' string back.
             msgs = ""
-            mM = Nothing
+            mInput = Nothing
         End If
         Return True
     End Function
@@ -194,8 +194,8 @@ Public Class DSTMerging
         If oldparentID <> newID Then
             ' The destination ID is stored first, and only once, so entry 0 is always the
             ' destination's own sheet set ID and later entries are merged sets' IDs.
-            If mM.mSheetSetIDs.Count = 0 Then mM.mSheetSetIDs.Add(oldparentID)
-            mM.mSheetSetIDs.Add(newID)
+            If mInput.mSheetSetIDs.Count = 0 Then mInput.mSheetSetIDs.Add(oldparentID)
+            mInput.mSheetSetIDs.Add(newID)
         End If
 
         MergeXML(parentSSnode, mergeSSnode)
@@ -284,7 +284,7 @@ Public Class DSTMerging
                         ids = New KeyValuePair(Of String, String)(oldID, newID)
                         If nodehasfieldref.Contains(mnode.Name) Then
                             Try
-                                mM.mComponentIDs.Add(ids)
+                                mInput.mComponentIDs.Add(ids)
                             Catch ex As Exception
                                 Throw ex
                             End Try
@@ -331,7 +331,7 @@ Public Class DSTMerging
                     ' its drawings still use, the same order as the pairs recorded for matched
                     ' nodes.
                     ids = New KeyValuePair(Of String, String)(newID, parentID)
-                    mM.mComponentIDs.Add(ids)
+                    mInput.mComponentIDs.Add(ids)
                 End If
                 changeObjectReference_InMergeNode(newID, parentID)
                 ' The fresh ID is marked as taken so that later imports in this or following files
