@@ -268,7 +268,7 @@ Public Class DSTMerging
     End Sub
 
     Private Shared Sub MergeXML(ByVal parentnode As XmlNode, ByVal mergenode As XmlNode)
-        Dim parentToMergeNodes, mergeToImportNodes As New List(Of XmlNode)
+        Dim parentToMergeNodes, mergeToImportNodes As List(Of XmlNode)
         parentToMergeNodes = getnodeAsToMergeOrImport(parentnode)
         mergeToImportNodes = getnodeAsToMergeOrImport(mergenode)
 
@@ -283,11 +283,7 @@ Public Class DSTMerging
                         Dim ids As KeyValuePair(Of String, String)
                         ids = New KeyValuePair(Of String, String)(oldID, newID)
                         If nodehasfieldref.Contains(mnode.Name) Then
-                            Try
-                                mInput.mComponentIDs.Add(ids)
-                            Catch ex As Exception
-                                Throw ex
-                            End Try
+                            mInput.mComponentIDs.Add(ids)
                         End If
                         ' The callee takes the new ID first, so this rewrites references in the
                         ' merged set that point at the merged node's ID to point at the matching
@@ -298,10 +294,8 @@ Public Class DSTMerging
                     ' destination copy and the merged one is dropped.
                     If nodeAsCollectionToMerge.Contains(pnode.Name) Then
                         MergeXML(pnode, mnode)
-                        Exit For
-                    Else
-                        Exit For
                     End If
+                    Exit For
                 End If
             Next
             ' A merged node with no match is imported whole.
