@@ -225,12 +225,10 @@ Public Class frmDST_Merger
 		Dim item As ListViewItem
 		Dim errmsg As String = ""
 		Dim lastmsg As String = ""
-		Dim cnt As Integer = 0
 		Dim oldCursor = Windows.Forms.Cursor.Current
 
 		Cursor.Current = Cursors.WaitCursor
 		For Each item In lvFiles.SelectedItems
-			cnt += 1
 			filename = item.Text
 			Try
 				md_Main.PurgeDST(filename, errmsg)
@@ -264,7 +262,6 @@ Public Class frmDST_Merger
 		If curItem Is Nothing Then Exit Sub
 
 		Dim item As ListViewItem
-		Dim filename As String
 		Dim srcFiles(-1) As String
 		' The array holds every selected item except the destination.
 		ReDim srcFiles(lvFiles.SelectedItems.Count - 2)
@@ -275,7 +272,6 @@ Public Class frmDST_Merger
 		Cursor.Current = Cursors.WaitCursor
 		For Each item In lvFiles.SelectedItems
 			If item IsNot curItem Then
-				filename = item.Text
 				srcFiles(cnt) = item.Text
 				cnt += 1
 			End If

@@ -29,14 +29,12 @@ Module md_FixPaths
         form.Dispose()
 
 
-        Dim counter As Integer = 0
         Dim cur As Cursor = Cursor.Current
         Cursor.Current = Cursors.WaitCursor
         Dim log As New LogTexts("Dst File", "Status")
 
         Dim dstpath As String
         For Each item As ListViewItem In frm.lvFiles.SelectedItems
-            counter += 1
             dstpath = item.Text
             Dim logtext As LogText = log.Add(" " & IO.Path.GetFileNameWithoutExtension(dstpath), "", False)
             ' A failure in one file is logged under that file and the loop moves on to the next

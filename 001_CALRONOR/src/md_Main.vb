@@ -177,13 +177,9 @@ Module md_Main
     ''' </summary>
     Private Function PurgeDSTxml(xmlpath As String, ByRef exErr As Boolean) As Boolean
         Dim xmlDoc As New Xml.XmlDocument
-        Dim itemName As String
         Dim nodeColl As New Collection
         Dim node As Xml.XmlNode = Nothing
 
-
-        itemName = FileIO.FileSystem.GetName(xmlpath)
-        itemName = itemName.Substring(0, itemName.Length - 3)
 
         xmlDoc.Load(xmlpath)
 
