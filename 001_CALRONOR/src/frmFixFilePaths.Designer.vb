@@ -23,7 +23,7 @@ Partial Class frmFixFilePaths
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmFixFilePaths))
-        Me.Button1 = New System.Windows.Forms.Button()
+        Me.cmdFindReplace = New System.Windows.Forms.Button()
         Me.cmdFix = New System.Windows.Forms.Button()
         Me.Label1 = New System.Windows.Forms.Label()
         Me.txtFind = New System.Windows.Forms.TextBox()
@@ -33,15 +33,15 @@ Partial Class frmFixFilePaths
         Me.cmdCancel = New System.Windows.Forms.Button()
         Me.SuspendLayout()
         '
-        'Button1
+        'cmdFindReplace
         '
-        Me.Button1.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left), System.Windows.Forms.AnchorStyles)
-        Me.Button1.Location = New System.Drawing.Point(12, 167)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(298, 36)
-        Me.Button1.TabIndex = 1
-        Me.Button1.Text = "2. Find And Replace Text In All Reference Paths"
-        Me.Button1.UseVisualStyleBackColor = True
+        Me.cmdFindReplace.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left), System.Windows.Forms.AnchorStyles)
+        Me.cmdFindReplace.Location = New System.Drawing.Point(12, 167)
+        Me.cmdFindReplace.Name = "cmdFindReplace"
+        Me.cmdFindReplace.Size = New System.Drawing.Size(298, 36)
+        Me.cmdFindReplace.TabIndex = 1
+        Me.cmdFindReplace.Text = "2. Find And Replace Text In All Reference Paths"
+        Me.cmdFindReplace.UseVisualStyleBackColor = True
         '
         'cmdFix
         '
@@ -119,7 +119,7 @@ Partial Class frmFixFilePaths
         Me.Controls.Add(Me.Label3)
         Me.Controls.Add(Me.Label1)
         Me.Controls.Add(Me.cmdFix)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.cmdFindReplace)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedToolWindow
         Me.Name = "frmFixFilePaths"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
@@ -129,7 +129,7 @@ Partial Class frmFixFilePaths
 
     End Sub
 
-    Friend WithEvents Button1 As Button
+    Friend WithEvents cmdFindReplace As Button
     Friend WithEvents cmdFix As Button
     Friend WithEvents Label1 As Label
     Friend WithEvents txtFind As TextBox

@@ -18,7 +18,7 @@ Friend Class frmFixFilePaths
         Me.Hide()
     End Sub
 
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
+    Private Sub cmdFindReplace_Click(sender As Object, e As EventArgs) Handles cmdFindReplace.Click
         txtFind.Text = txtFind.Text.Trim()
         txtReplace.Text = txtReplace.Text.Trim()
 
