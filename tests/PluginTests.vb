@@ -26,8 +26,8 @@ Public Class PluginTests
     End Function
 
     ''' <summary>Writes an instruction file; each component pair is "Key=Value".</summary>
-    Private Function Job(ByVal ssids() As String, ByVal comps() As String) As String
-        Dim file As String = Path.Combine(Dir, "job.json")
+    Private Function Instructions(ByVal ssids() As String, ByVal comps() As String) As String
+        Dim file As String = Path.Combine(Dir, "input.json")
         Dim input As New inputjson With {.newsheetsetpath = "/sets/new.dst", .mSheetSetIDs = ssids?.ToList(),
             .mComponentIDs = comps?.Select(Function(c) New KeyValuePair(Of String, String)(c.Split("="c)(0), c.Split("="c)(1))).ToList()}
         input.SaveToFile(file)
@@ -48,7 +48,7 @@ Public Class PluginTests
     End Function
 
     Private Function Run(ByVal drawing As String, ByVal ssids() As String, ByVal comps() As String) As String
-        Return Run(drawing, New ResultBuffer(New TypedValue(5005, Job(ssids, comps))))
+        Return Run(drawing, New ResultBuffer(New TypedValue(5005, Instructions(ssids, comps))))
     End Function
 
     ''' <summary>The attributes of the active drawing, in file order.</summary>
@@ -69,12 +69,12 @@ Public Class PluginTests
     End Function
 
     <Fact>
-    Public Sub Job_ThroughTheConsole()
+    Public Sub FindAndReplaceFields_ThroughTheConsole()
         Dim dwg As String = Write("a.dwg", "layout *Model_Space|insert TITLE|" &
             "attribute: %<\AcSm SheetSet.Number \SSID {S3} \CID {C-OLD}>%|attribute: PLAIN {S2} {C-OLD}|" &
             "layout Layout1|insert TITLE|attribute mtext: No. %<\AcSm Sheet.Title \SSID {S2}>%|" &
             "block TITLE|text: %<\AcSm SheetSet.Name \SSID {S2}>%|")
-        Dim json As String = Job({"{S1}", "{S2}", "{S3}"}, {"{C-NEW}={C-OLD}"})
+        Dim json As String = Instructions({"{S1}", "{S2}", "{S3}"}, {"{C-NEW}={C-OLD}"})
         Dim scr As String = Write("script.scr", String.Format("secureload 0|logfileon|(command ""._netload"" ""{0}"")|(l+findandreplaceFields ""{1}"")|_qsave|",
             Path.Combine(Bin, "FENROTOR Find And Replace Fields.dll").Replace("\", "/"), json.Replace("\", "/")))
         Dim exe As String = Path.Combine(Bin, "accoreconsole.exe"), args As String = String.Format("/i ""{0}"" /s ""{1}""", dwg, scr)

@@ -5,7 +5,7 @@ Imports CALRONOR
 Imports Xunit
 
 ''' <summary>
-''' The DST tool's jobs, driven through its window (in trial mode: the licence service refuses) and
+''' The DST tool's commands, driven through its window (in trial mode: the licence service refuses) and
 ''' its command line, on copies of the shipped samples.
 ''' </summary>
 Public Class ToolTests
