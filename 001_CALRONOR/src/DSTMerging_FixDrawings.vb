@@ -60,10 +60,10 @@ Public Class DSTMerging_FixDrawings
 
 		Dim drawingpaths As New List(Of String)
 
-		Dim tblogs As New ToolBox.LogTexts("Sheet", "Status")
+		Dim tblogs As New Toolbox.LogTexts("Sheet", "Status")
 		Dim alreadyDone As New List(Of String)
 
-		Dim log As ToolBox.LogText
+		Dim log As Toolbox.LogText
 		log = tblogs.Add("General", "", False)
 		Dim SaveJsonTo As String
 		' For example, C:\Sets\Proj.dst gives C:\Sets\Proj.json. RunDrawing writes script.scr into
@@ -196,9 +196,8 @@ Public Class DSTMerging_FixDrawings
 		startInfo.UseShellExecute = False
 		startInfo.WindowStyle = ProcessWindowStyle.Normal
 
-		Dim fpath As String = ""
-		fpath = My.Application.Info.DirectoryPath
-		fpath = IO.Path.Combine(fpath, "FENROTOR Find And Replace Fields.dll")
+		Dim fpath As String
+		fpath = IO.Path.Combine(My.Application.Info.DirectoryPath, "FENROTOR Find And Replace Fields.dll")
 		' These paths go into LISP strings in the script, where a backslash acts as an escape
 		' character.
 		fpath = Replace(fpath, "\", "/")
@@ -217,7 +216,7 @@ Public Class DSTMerging_FixDrawings
 		fscript = IO.Path.Combine(IO.Path.GetDirectoryName(inputjson), "script.scr")
 		IO.File.WriteAllText(fscript, script)
 
-		startInfo.Arguments = (String.Format("/i ""{0}"" /s ""{1}""", dwgpath, fscript))
+		startInfo.Arguments = String.Format("/i ""{0}"" /s ""{1}""", dwgpath, fscript)
 
 		Try
 			Dim accoreConsoleProcess As Process = Process.Start(startInfo)
