@@ -1,4 +1,3 @@
-Imports System.Security.Principal
 Imports Microsoft.VisualBasic.FileIO
 
 
