@@ -58,8 +58,6 @@ Public Class DSTMerging_FixDrawings
 
 		Dim ss As New AutoCAD_SheetSet.SheetSet(doc, dstPath)
 
-		Dim drawingpaths As New List(Of String)
-
 		Dim tblogs As New Toolbox.LogTexts("Sheet", "Status")
 		Dim alreadyDone As New List(Of String)
 
